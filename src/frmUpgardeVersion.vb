@@ -21,11 +21,26 @@ Public Class frmUpgardeVersion
         AddHandler mobjDownLoadVersion.EShowIndividualFileDownload, AddressOf ShowIndividualFileDownload
         AddHandler mobjDownLoadVersion.EshowIndividualFileDownloadProgrs, AddressOf showIndividualFileDownloadProgrs
         If System.IO.File.Exists(Application.StartupPath & "\Login.JPG") Then
-            pnlImage.BackgroundImage = New Drawing.Bitmap(New Drawing.Bitmap(Application.StartupPath & "\Login.JPG"), pnlImage.DisplayRectangle.Width, pnlImage.DisplayRectangle.Height)
+            pnlImage.BackgroundImage = New Drawing.Bitmap(New Drawing.Bitmap(IO.Path.Combine(Application.StartupPath, "Login.JPG")), pnlImage.DisplayRectangle.Width, pnlImage.DisplayRectangle.Height)
         End If
     End Sub
 
+    Private Sub btndownload_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+        Try
+            btndownload.Enabled = False
+            mobjDownloadThread = New Thread(AddressOf mobjDownLoadVersion.DownLoadVersion)
+            mobjDownloadThread.Start()
+        Catch ex As Exception
+            btndownload.Enabled = True
+            Trace.WriteLine("Failed to start the download. Ex " & ex.Message)
+        End Try
+    End Sub
+
     Private Sub InitializeDownload()
+        If Me.InvokeRequired = True Then
+            Me.Invoke(New MethodInvoker(AddressOf InitializeDownload))
+            Return
+        End If
         Windows.Forms.Control.CheckForIllegalCrossThreadCalls = False
         lblDownLoadRate.Visible = True
         lblDownLoadRate.Text = "Initializing...."
