@@ -56,6 +56,7 @@ Public Class clsDownLoadVersion
         Dim bytBuffer(1023) As Byte
         Dim lngBytesRecvd As Long = 0
         Dim intPercent As Integer = -1
+        Dim intNewPercent As Integer
         Using objResponse As WebResponse = CreateFtpRequest(pstrFileName, WebRequestMethods.Ftp.DownloadFile).GetResponse(), _
               objFile As New FileStream(pstrFileName, FileMode.Create)
             Dim objStream As Stream = objResponse.GetResponseStream()
@@ -64,9 +65,12 @@ Public Class clsDownLoadVersion
                 objFile.Write(bytBuffer, 0, intRead)
                 lngBytesRecvd += intRead
                 'The form is told once a percent, as each call waits for the window.
-                If plngFileSize > 0 AndAlso lngBytesRecvd * 100 \ plngFileSize <> intPercent Then
-                    intPercent = CInt(Math.Min(100, lngBytesRecvd * 100 \ plngFileSize))
-                    RaiseEvent EShowDownLoadRate(intPercent, lngBytesRecvd.ToString())
+                If plngFileSize > 0 Then
+                    intNewPercent = CInt(Math.Min(100, lngBytesRecvd * 100 \ plngFileSize))
+                    If intNewPercent <> intPercent Then
+                        intPercent = intNewPercent
+                        RaiseEvent EShowDownLoadRate(intPercent, lngBytesRecvd.ToString())
+                    End If
                 End If
                 intRead = objStream.Read(bytBuffer, 0, bytBuffer.Length)
             End While
@@ -78,9 +82,8 @@ Public Class clsDownLoadVersion
         Using objReader As New StreamReader(CreateFtpRequest("", WebRequestMethods.Ftp.ListDirectory).GetResponse().GetResponseStream())
             Dim strLine As String = objReader.ReadLine()
             While strLine IsNot Nothing
-                If strLine.Trim() <> "" AndAlso Path.GetFileName(strLine.Trim()) <> ZIP_FILE_NAME Then
-                    objFiles.Add(Path.GetFileName(strLine.Trim()))
-                End If
+                Dim strFile As String = Path.GetFileName(strLine.Trim())
+                If strFile <> "" AndAlso strFile <> ZIP_FILE_NAME Then objFiles.Add(strFile)
                 strLine = objReader.ReadLine()
             End While
         End Using
