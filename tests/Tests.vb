@@ -124,10 +124,17 @@ Module Tests
         Check(File.Exists(Path.Combine(strApp, "MainApplication.started")), "the main application was not started")
     End Sub
 
-    'Clicks Start DownLoad and returns the first message box that follows.
+    'Clicks Start DownLoad and returns the first message box that follows; clicks once more when a
+    'click sent as the window maps is lost.
     Private Function StartDownLoad() As String
-        Run("xdotool", "mousemove --window " & WaitWindow("Start DownLoad") & " 10 10 click 1")
-        Return WaitWindow(PROMPT)
+        Dim strButton As String = WaitWindow("Start DownLoad")
+        Run("xdotool", "mousemove --window " & strButton & " 10 10 click 1")
+        Try
+            Return WaitWindow(PROMPT, , 15)
+        Catch ex As Exception
+            Run("xdotool", "mousemove --window " & strButton & " 10 10 click 1")
+            Return WaitWindow(PROMPT)
+        End Try
     End Function
 
     Private Sub CheckUpgraded(ByVal pstrApp As String)
@@ -165,8 +172,8 @@ Module Tests
     End Function
 
     'Waits for a window of that name, other than pstrOld, and returns its id.
-    Private Function WaitWindow(ByVal pstrName As String, Optional ByVal pstrOld As String = "") As String
-        Dim dtmEnd As DateTime = DateTime.Now.AddSeconds(60)
+    Private Function WaitWindow(ByVal pstrName As String, Optional ByVal pstrOld As String = "", Optional ByVal pintSeconds As Integer = 60) As String
+        Dim dtmEnd As DateTime = DateTime.Now.AddSeconds(pintSeconds)
         While DateTime.Now < dtmEnd
             For Each strId As String In Run("xdotool", "search --name ""^" & pstrName & "$""").Split(New Char() {Chr(10)}, StringSplitOptions.RemoveEmptyEntries)
                 If strId <> pstrOld Then Return strId
