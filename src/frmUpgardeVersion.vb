@@ -128,6 +128,8 @@ Public Class frmUpgardeVersion
             Else
                 Iret = False
                 MessageBox.Show("Http Location not set.", gstrTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Me.Cursor = Cursors.Default
+                btndownload.Enabled = True
                 Return False
             End If
             Dim WC As Net.WebClient
@@ -167,7 +169,9 @@ Public Class frmUpgardeVersion
                         End If
                     End If
                     Me.Cursor = Cursors.Default
-                    MessageBox.Show("Successfully Updated ", gstrTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    If Iret = True Then
+                        MessageBox.Show("Successfully Updated ", gstrTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    End If
                 End If
             Catch ex As System.Exception
                 Iret = False
@@ -177,6 +181,7 @@ Public Class frmUpgardeVersion
                     MessageBox.Show(ex.Message, gstrTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 End If
             End Try
+            WC.Dispose()
             Me.Cursor = Cursors.Default
             btndownload.Enabled = True
         Catch ex As Exception

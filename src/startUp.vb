@@ -118,6 +118,7 @@ Module startUp
             Dim objApplicationFolder As IO.DirectoryInfo = New IO.DirectoryInfo(Application.StartupPath)
             CopyFileNDirectories(gstrBackUpPath, objApplicationFolder)
         Catch ex As Exception
+            Trace.WriteLine("Failed to create the BackUp Folder. Ex " & ex.Message)
 
         End Try
     End Sub

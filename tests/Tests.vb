@@ -114,6 +114,19 @@ Module Tests
             WaitWindow("Error Occured While Downloading")
             Close(objProgram)
         Next
+
+        Dim strServe As String = NewAppFolder("http-badzip-server")
+        File.WriteAllText(Path.Combine(strServe, "Application_Version4.zip"), "not a zip")
+        Dim objServer As Process = Process.Start("bash", "-c ""exec /usr/bin/python3 -m http.server 2123 --bind 127.0.0.1 --directory " & strServe & " 2>/dev/null""")
+        Try
+            strApp = NewAppFolder("http-badzip")
+            objProgram = Start(strApp, NO_FTP & "|http://127.0.0.1:2123")
+            StartDownLoad("Error Occured While Downloading")
+            Check(Run("xdotool", "search --name ""^" & PROMPT & "$""") = "", "success shown for a zip that was not unzipped")
+            Close(objProgram)
+        Finally
+            objServer.Kill()
+        End Try
     End Sub
 
     Sub Restart()
@@ -124,16 +137,16 @@ Module Tests
         Check(File.Exists(Path.Combine(strApp, "MainApplication.started")), "the main application was not started")
     End Sub
 
-    'Clicks Start DownLoad and returns the first message box that follows; clicks once more when a
-    'click sent as the window maps is lost.
-    Private Function StartDownLoad() As String
+    'Clicks Start DownLoad and returns the first window of that name (a message box) that follows;
+    'clicks once more when a click sent as the window maps is lost.
+    Private Function StartDownLoad(Optional ByVal pstrWindow As String = PROMPT) As String
         Dim strButton As String = WaitWindow("Start DownLoad")
         Run("xdotool", "mousemove --window " & strButton & " 10 10 click 1")
         Try
-            Return WaitWindow(PROMPT, , 15)
+            Return WaitWindow(pstrWindow, , 15)
         Catch ex As Exception
             Run("xdotool", "mousemove --window " & strButton & " 10 10 click 1")
-            Return WaitWindow(PROMPT)
+            Return WaitWindow(pstrWindow)
         End Try
     End Function
 
