@@ -76,12 +76,7 @@ Module Tests
     End Sub
 
     Sub SingleFiles()
-        Dim strServe As String = NewAppFolder("singlefiles-server")
-        For Each strFile As String In Directory.GetFiles(Path.Combine(mstrRoot, "stubs", "version4"))
-            File.Copy(strFile, Path.Combine(strServe, Path.GetFileName(strFile)))
-        Next
-        File.WriteAllText(Path.Combine(strServe, "Application_Version4.zip"), "not a zip")
-        Dim objServer As Process = Process.Start("bash", "-c ""exec /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 2122 -u upgrade -P ftpsecret -d " & strServe & " 2>/dev/null""")
+        Dim objServer As Process = ServeBrokenZip("pyftpdlib -i 127.0.0.1 -p 2122 -u upgrade -P ftpsecret -d")
         Try
             Dim strApp As String = NewAppFolder("singlefiles")
             Dim objProgram As Process = Start(strApp, "127.0.0.1:2122|upgrade|ftpsecret|TRUE")
@@ -115,9 +110,7 @@ Module Tests
             Close(objProgram)
         Next
 
-        Dim strServe As String = NewAppFolder("http-badzip-server")
-        File.WriteAllText(Path.Combine(strServe, "Application_Version4.zip"), "not a zip")
-        Dim objServer As Process = Process.Start("bash", "-c ""exec /usr/bin/python3 -m http.server 2123 --bind 127.0.0.1 --directory " & strServe & " 2>/dev/null""")
+        Dim objServer As Process = ServeBrokenZip("http.server 2123 --bind 127.0.0.1 --directory")
         Try
             strApp = NewAppFolder("http-badzip")
             objProgram = Start(strApp, NO_FTP & "|http://127.0.0.1:2123")
@@ -148,6 +141,17 @@ Module Tests
             Run("xdotool", "mousemove --window " & strButton & " 10 10 click 1")
             Return WaitWindow(pstrWindow)
         End Try
+    End Function
+
+    'Serves the new version's files beside a broken Application_Version4.zip with a Python server:
+    'pstrServer is its module and options, the folder is added last.
+    Private Function ServeBrokenZip(ByVal pstrServer As String) As Process
+        Dim strServe As String = NewAppFolder("brokenzip-server")
+        For Each strFile As String In Directory.GetFiles(Path.Combine(mstrRoot, "stubs", "version4"))
+            File.Copy(strFile, Path.Combine(strServe, Path.GetFileName(strFile)))
+        Next
+        File.WriteAllText(Path.Combine(strServe, "Application_Version4.zip"), "not a zip")
+        Return Process.Start("bash", "-c ""exec /usr/bin/python3 -m " & pstrServer & " " & strServe & " 2>/dev/null""")
     End Function
 
     Private Sub CheckUpgraded(ByVal pstrApp As String)
