@@ -1,4 +1,3 @@
-Imports System.Configuration
 Module startUp
     Public gstrFtpServer As String
     Public gstrFtpUserName As String
@@ -33,7 +32,6 @@ Module startUp
         End Try
     End Sub
     Public Sub StartDebuging()
-        Dim objAppReader As New AppSettingsReader
         Try
             Dim objListener As New TextWriterTraceListener(Application.StartupPath & "\" & DEBUG_VERSION_FILE_NAME)
             objListener.Name = DEBUG_VERSION_FILE_NAME
@@ -44,18 +42,17 @@ Module startUp
         Catch ex As Exception
 
         End Try
-        objAppReader = Nothing
 
 
     End Sub
     <STAThread()> _
     Sub Main(ByVal args() As String)
         DeleteDebugFile()
-        startUp.StartDebuging()
+        StartDebuging()
         If args IsNot Nothing Then
             Debug.WriteLine("args = " & args.Length)
             If args.Length >= 1 Then
-                Dim argsArray As String() = args(0).Split(Chr(124))
+                Dim argsArray As String() = args(0).Split("|"c)
                 gstrFtpServer = argsArray(0)
                 Debug.WriteLine("gstrFtpServer = " & gstrFtpServer)
                 If argsArray.Length >= 2 Then
@@ -130,7 +127,7 @@ Module startUp
                 Try
                     objFile.CopyTo(pstrPath & "\" & objFile.Name, True)
                 Catch ex As Exception
-                    Trace.WriteLine("Error while copying " & "the File " & objFile.Name & "  to " & pstrPath & " ; beacause " & ex.Message)
+                    Trace.WriteLine("Error while copying the File " & objFile.Name & "  to " & pstrPath & " ; beacause " & ex.Message)
                 End Try
             Next
             For Each objDir As IO.DirectoryInfo In pobjDirectory.GetDirectories()
@@ -141,7 +138,6 @@ Module startUp
                 End If
             Next
         Catch ex As Exception
-            Trace.WriteLine("Error in CopyFileNDirectories " & ex.Message)
             Trace.WriteLine("Error in CopyFileNDirectories " & ex.Message)
         End Try
 
