@@ -4,7 +4,7 @@ Public Class frmUpgardeVersion
 
     Private mobjDownLoadVersion As clsDownLoadVersion
     Private mobjDownloadThread As Thread
-    Delegate Sub del_StatusDownloadRate(ByVal pstrDownloadRate As Integer, ByVal pstrBtyesRecvd As String)
+    Delegate Sub del_StatusDownloadRate(ByVal pintDownloadRate As Integer, ByVal pstrBytesRecvd As String)
 
     Delegate Sub del_StatusDownloadStatus(ByVal pblnStatus As Boolean, ByVal pstrMsg As String)
 
@@ -47,12 +47,12 @@ Public Class frmUpgardeVersion
         prgDownloadRate.Visible = True
     End Sub
 
-    Private Sub ShowDownLoadRate(ByVal pstrDownloadRate As Integer, ByVal pstrBtyesRecvd As String)
+    Private Sub ShowDownLoadRate(ByVal pintDownloadRate As Integer, ByVal pstrBytesRecvd As String)
         If Me.InvokeRequired = True Then
-            Me.Invoke(New del_StatusDownloadRate(AddressOf ShowDownLoadRate), pstrDownloadRate, pstrBtyesRecvd)
+            Me.Invoke(New del_StatusDownloadRate(AddressOf ShowDownLoadRate), pintDownloadRate, pstrBytesRecvd)
         Else
-            lblDownLoadRate.Text = "Application_Version4.zip : " & pstrDownloadRate & "% completed. " & "Bytes Received " & pstrBtyesRecvd
-            prgDownloadRate.Value = pstrDownloadRate
+            lblDownLoadRate.Text = "Application_Version4.zip : " & pintDownloadRate & "% completed. " & "Bytes Received " & pstrBytesRecvd
+            prgDownloadRate.Value = pintDownloadRate
             Application.DoEvents()
         End If
     End Sub
@@ -120,13 +120,13 @@ Public Class frmUpgardeVersion
     End Sub
 
     Private Function HTTPDownload(Optional ByVal pblnCalledFromFTP As Boolean = False, Optional ByVal pstrProcessName As String = Nothing) As Boolean
-        Dim Iret As Boolean = True
+        Dim blnResult As Boolean = True
         Try
             btndownload.Enabled = False
             Me.Cursor = Cursors.WaitCursor
             If (Not gstrHttpDownloadUrl Is Nothing) AndAlso gstrHttpDownloadUrl.Trim() <> "" Then
             Else
-                Iret = False
+                blnResult = False
                 MessageBox.Show("Http Location not set.", gstrTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Me.Cursor = Cursors.Default
                 btndownload.Enabled = True
@@ -165,16 +165,16 @@ Public Class frmUpgardeVersion
                     End If
                     If System.IO.File.Exists("Application_Version4.zip") Then
                         If clsDownLoadVersion.UnzipFile("Application_Version4.zip", 1024) = False Then
-                            Iret = False
+                            blnResult = False
                         End If
                     End If
                     Me.Cursor = Cursors.Default
-                    If Iret = True Then
+                    If blnResult = True Then
                         MessageBox.Show("Successfully Updated ", gstrTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
                     End If
                 End If
             Catch ex As System.Exception
-                Iret = False
+                blnResult = False
                 If ex.Message IsNot Nothing AndAlso ex.Message.Trim().Length > 0 AndAlso ex.Message.IndexOf("(404)") > 0 Then
                     MessageBox.Show("Application_Version4.zip Not found on the server. ", gstrTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Else
@@ -185,12 +185,12 @@ Public Class frmUpgardeVersion
             Me.Cursor = Cursors.Default
             btndownload.Enabled = True
         Catch ex As Exception
-            Iret = False
+            blnResult = False
             Me.Cursor = Cursors.Default
             btndownload.Enabled = True
             Trace.WriteLine("Failed to download Application version from HTTP Dowload. Ex " & ex.Message)
         End Try
-        Return Iret
+        Return blnResult
     End Function
 
     Private Sub frmUpgardeVersion_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
