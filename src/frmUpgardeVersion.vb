@@ -51,7 +51,7 @@ Public Class frmUpgardeVersion
         If Me.InvokeRequired = True Then
             Me.Invoke(New del_StatusDownloadRate(AddressOf ShowDownLoadRate), pintDownloadRate, pstrBytesRecvd)
         Else
-            lblDownLoadRate.Text = "Application_Version4.zip : " & pintDownloadRate & "% completed. " & "Bytes Received " & pstrBytesRecvd
+            lblDownLoadRate.Text = "Application_Version4.zip : " & pintDownloadRate & "% completed. Bytes Received " & pstrBytesRecvd
             prgDownloadRate.Value = pintDownloadRate
             Application.DoEvents()
         End If
@@ -124,8 +124,7 @@ Public Class frmUpgardeVersion
         Try
             btndownload.Enabled = False
             Me.Cursor = Cursors.WaitCursor
-            If (Not gstrHttpDownloadUrl Is Nothing) AndAlso gstrHttpDownloadUrl.Trim() <> "" Then
-            Else
+            If gstrHttpDownloadUrl Is Nothing OrElse gstrHttpDownloadUrl.Trim() = "" Then
                 blnResult = False
                 MessageBox.Show("Http Location not set.", gstrTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Me.Cursor = Cursors.Default
@@ -157,16 +156,9 @@ Public Class frmUpgardeVersion
             Try
                 WC.DownloadFile(gstrHttpDownloadUrl & "/Application_Version4.zip", "Application_Version4.zip")
                 If System.IO.File.Exists("Application_Version4.zip") Then
-                    If System.IO.File.Exists("Application_Version4.zip") Then
-                        System.IO.File.SetAttributes("Application_Version4.zip", IO.FileAttributes.Normal)
-                    End If
-                    If System.IO.File.Exists("Application_Version4.zip") Then
-                        System.IO.File.SetAttributes("Application_Version4.zip", IO.FileAttributes.Normal)
-                    End If
-                    If System.IO.File.Exists("Application_Version4.zip") Then
-                        If clsDownLoadVersion.UnzipFile("Application_Version4.zip", 1024) = False Then
-                            blnResult = False
-                        End If
+                    System.IO.File.SetAttributes("Application_Version4.zip", IO.FileAttributes.Normal)
+                    If clsDownLoadVersion.UnzipFile("Application_Version4.zip", 1024) = False Then
+                        blnResult = False
                     End If
                     Me.Cursor = Cursors.Default
                     If blnResult = True Then
