@@ -192,7 +192,7 @@ Module Tests
     Private Function WaitWindow(ByVal pstrName As String, Optional ByVal pstrOld As String = "", Optional ByVal pintSeconds As Integer = 60) As String
         Dim dtmEnd As DateTime = DateTime.Now.AddSeconds(pintSeconds)
         While DateTime.Now < dtmEnd
-            For Each strId As String In Run("xdotool", "search --name ""^" & pstrName & "$""").Split(New Char() {Chr(10)}, StringSplitOptions.RemoveEmptyEntries)
+            For Each strId As String In Run("xdotool", "search --name ""^" & pstrName & "$""").Split(New Char() {ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
                 If strId <> pstrOld Then Return strId
             Next
             Threading.Thread.Sleep(200)
